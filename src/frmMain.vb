@@ -96,8 +96,8 @@ Friend Class frmMain
                 lStartPlotPoint = 0
                 lEndPlotPoint -= PlotArea.ClientRectangle.Width
             End If
-            g.DrawRectangle(Pens.Black, lStartPlotPoint, 0, lEndPlotPoint + 1, PlotArea.ClientRectangle.Height)
-            g.FillRectangle(brush, lStartPlotPoint, 0, lEndPlotPoint + 1, PlotArea.ClientRectangle.Height)
+            g.DrawRectangle(Pens.Black, lStartPlotPoint, 0, lEndPlotPoint + 1 - lStartPlotPoint, PlotArea.ClientRectangle.Height)
+            g.FillRectangle(brush, lStartPlotPoint, 0, lEndPlotPoint + 1 - lStartPlotPoint, PlotArea.ClientRectangle.Height)
         End If
 
         ' Each channel restarts from the saved position so all four traces cover the same x range.
