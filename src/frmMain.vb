@@ -421,6 +421,7 @@ Done:
 
         gdADCFrequency = 100
         gdWindowWidth = 4
+        giDigitalMax = 65536
         glPlotColor(0) = Color.Red
         glPlotColor(1) = Color.Green
         glPlotColor(2) = Color.Blue
@@ -482,8 +483,7 @@ Done:
         gdXPixIncrement = (PlotArea.ClientRectangle.Width + 1) / gdWindowWidth _
             / gdADCFrequency
 
-        ' Resize scales by the giDigitalMax returned in cmdStart_Click, while Load scales by 65536
-        ' until a resize happens.
+        ' Resize scales by giDigitalMax: 65536 from Load until cmdStart_Click sets the range's value.
         gdYPixelFactor = (PlotArea.ClientRectangle.Height + 1 - 20) / giDigitalMax
 
         giLastXPixel = -1

@@ -137,6 +137,20 @@ Public Class frmMainTests
     End Sub
 
     <Fact>
+    Public Sub Resize_BeforeStart_TracesFillTheNewPlotArea()
+        Dim form As frmMain = ShowForm()
+        Dim iOldHeight As Integer = form.PlotArea.ClientRectangle.Height
+        form.Height += 150
+        form.cmdStart.PerformClick()
+        Pump(1000)
+        Assert.True(form.PlotArea.ClientRectangle.Height > iOldHeight)
+        Assert.Contains(PointsOf(form, Color.Red), Function(p) p.Y > iOldHeight)
+        Assert.Equal(form.PlotArea.Bottom + 10, form.cmdStart.Top)
+        form.cmdStop.PerformClick()
+        form.cmdExit.PerformClick()
+    End Sub
+
+    <Fact>
     Public Sub ExitButton_WhileStreaming_ClosesSessionAndWindow()
         Dim form As frmMain = ShowForm()
         Dim iNumDevices As Integer
