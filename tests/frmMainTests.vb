@@ -48,6 +48,7 @@ Public Class frmMainTests
     <InlineData("ME_AI_STREAMING", "No AI-Streaming sub-device found in system")>
     Public Sub Start_WithoutBoardOrStreaming_ShowsMessageAndEnds(ByVal sVariable As String, ByVal sMessage As String)
         Dim sShown As String = Nothing
+        ' Closes the message box that blocks Load, keeping its text (Mono's box holds it in msgbox_text).
         Dim closer As New Timer With {.Interval = 100}
         AddHandler closer.Tick, Sub()
                                     For Each box As Form In Application.OpenForms
