@@ -222,8 +222,8 @@ Module meDriver
         If iErrno = ME_ERRNO_SUCCESS And (iCount < 1 Or lScanTicks <= 0) Then iErrno = ERRNO_BAD_VALUE
         For i As Integer = 0 To iCount - 1
             config(i) = System.Runtime.CompilerServices.Unsafe.Add(configList, i)
-            If config(i).iChannel < 0 Or config(i).iChannel >= NUM_CHANNELS Or config(i).iStreamConfig < 0 _
-                Or config(i).iStreamConfig >= gdRangeMin.Length Then iErrno = If(iErrno = ME_ERRNO_SUCCESS, ERRNO_BAD_VALUE, iErrno)
+            If iErrno = ME_ERRNO_SUCCESS And (config(i).iChannel < 0 Or config(i).iChannel >= NUM_CHANNELS _
+                Or config(i).iStreamConfig < 0 Or config(i).iStreamConfig >= gdRangeMin.Length) Then iErrno = ERRNO_BAD_VALUE
         Next
         If iErrno <> ME_ERRNO_SUCCESS Then Return Failed("meIOStreamConfig", iErrno)
         SyncLock gLock
