@@ -167,6 +167,9 @@ Friend Class frmMain
 
     Private Sub cmdExit_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdExit.Click
         Dim iRetVal As Integer
+        ' As in Stop, end the timer and any drawing before the session and the window close.
+        If gTimer IsNot Nothing Then gTimer.Dispose()
+        gbDrawPlot = False
         iRetVal = meClose(METAFUNCTION_FLAGS_NONE)
         Me.Close()
     End Sub

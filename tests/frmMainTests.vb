@@ -155,12 +155,17 @@ Public Class frmMainTests
     Public Sub ExitButton_WhileStreaming_ClosesSessionAndWindow()
         Dim form As frmMain = ShowForm()
         Dim iNumDevices As Integer
+        Dim standardError As IO.TextWriter = Console.Error
+        Dim failures As New IO.StringWriter
         form.cmdStart.PerformClick()
         Pump(300)
         form.cmdExit.PerformClick()
         Assert.True(form.IsDisposed)
+        ' The timer ends with the window, so no read reaches the closed session and reports failing.
+        Console.SetError(failures)
+        Pump(300)
+        Console.SetError(standardError)
+        Assert.Equal("", failures.ToString())
         Assert.NotEqual(ME_ERRNO_SUCCESS, meQueryNumberDevices(iNumDevices))
-        ' The program ends here, and its timer with it; the test host goes on, so the timer is ended.
-        CType(GetType(frmMain).GetField("gTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), IDisposable).Dispose()
     End Sub
 End Class
