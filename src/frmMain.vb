@@ -99,6 +99,7 @@ Friend Class frmMain
             g.DrawRectangle(Pens.Black, lStartPlotPoint, 0, lEndPlotPoint + 1 - lStartPlotPoint, PlotArea.ClientRectangle.Height)
             g.FillRectangle(brush, lStartPlotPoint, 0, lEndPlotPoint + 1 - lStartPlotPoint, PlotArea.ClientRectangle.Height)
         End If
+        brush.Dispose()
 
         ' Each channel restarts from the saved position so all four traces cover the same x range.
         ' The x advance does not depend on the channel, so the values left after the last channel
@@ -117,6 +118,8 @@ Friend Class frmMain
                 ' Stop and Resize clear this flag, which ends drawing mid-batch without saving the
                 ' position.
                 If gbDrawPlot = False Then
+                    plotPen.Dispose()
+                    g.Dispose()
                     Exit Sub
                 End If
 
@@ -140,6 +143,7 @@ Friend Class frmMain
                     sngLastXPixel -= PlotArea.ClientRectangle.Width
                 End If
             Next
+            plotPen.Dispose()
         Next
 
         gdCurrentXPix = dCurrentXPix
@@ -468,6 +472,7 @@ Done:
         g.DrawRectangle(Pens.Black, 0, 0, PlotArea.ClientRectangle.Width, PlotArea.ClientRectangle.Height)
         g.FillRectangle(brush, 0, 0, PlotArea.ClientRectangle.Width, PlotArea.ClientRectangle.Height)
         g.Dispose()
+        brush.Dispose()
 
         PlotArea.Top = 10
         PlotArea.Left = 10
