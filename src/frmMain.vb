@@ -44,6 +44,8 @@ Friend Class frmMain
     ' timer object
     Dim gTimerDelegate As TimerCallback
     Dim gTimer As Threading.Timer
+    ' Held by each timer callback and by Resize while it resets the plot state, so they take turns.
+    Dim gPlotLock As New Object
     Dim giDigitalMax As Integer
 
     ' This routine displays the data that was received from the AI stream.
@@ -165,8 +167,10 @@ Friend Class frmMain
         Dim iData(999) As Integer
         Debug.WriteLine("Enter ReadData")
         iNumPoints = 1000
-        meIOStreamRead(giDeviceNumber, giSubdeviceNumber, &H100002, iData(0), iNumPoints, 0)
-        If iNumPoints > 0 Then PlotData(iData, iNumPoints)
+        SyncLock gPlotLock
+            meIOStreamRead(giDeviceNumber, giSubdeviceNumber, &H100002, iData(0), iNumPoints, 0)
+            If iNumPoints > 0 Then PlotData(iData, iNumPoints)
+        End SyncLock
     End Sub
 
     Private Sub cmdExit_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdExit.Click
@@ -486,23 +490,25 @@ Done:
         cmdExit.Top = PlotArea.Bottom + 10
 
 
-        ' Restart the traces at the left edge with the new scales.
-        gdCurrentXPix = 0
-        gdXPixIncrement = (PlotArea.ClientRectangle.Width + 1) / gdWindowWidth _
-            / gdADCFrequency
+        SyncLock gPlotLock
+            ' Restart the traces at the left edge with the new scales.
+            gdCurrentXPix = 0
+            gdXPixIncrement = (PlotArea.ClientRectangle.Width + 1) / gdWindowWidth _
+                / gdADCFrequency
 
-        ' Resize scales by giDigitalMax: 65536 from Load until cmdStart_Click sets the range's value.
-        gdYPixelFactor = (PlotArea.ClientRectangle.Height + 1 - 20) / giDigitalMax
+            ' Resize scales by giDigitalMax: 65536 from Load until cmdStart_Click sets the range's value.
+            gdYPixelFactor = (PlotArea.ClientRectangle.Height + 1 - 20) / giDigitalMax
 
-        giLastXPixel = -1
-        giLastYPixel(0) = -1
-        giLastYPixel(1) = -1
-        giLastYPixel(2) = -1
-        giLastYPixel(3) = -1
+            giLastXPixel = -1
+            giLastYPixel(0) = -1
+            giLastYPixel(1) = -1
+            giLastYPixel(2) = -1
+            giLastYPixel(3) = -1
 
-        ' Drawing is re-enabled here, but PlotData is reached only from the timer, which exists
-        ' only between Start and Stop.
-        gbDrawPlot = True
+            ' Drawing is re-enabled here, but PlotData is reached only from the timer, which exists
+            ' only between Start and Stop.
+            gbDrawPlot = True
+        End SyncLock
 
     End Sub
 
