@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Imports System.Threading
-Imports System.Text
 
 Friend Class frmMain
 	Inherits System.Windows.Forms.Form
@@ -66,10 +65,8 @@ Friend Class frmMain
         Dim iChannel As Integer
         Dim iPoint As Integer
         Dim plotPen As Pen
-        Dim sa As New StringBuilder
 
-        sa.AppendFormat("PlotData Called - lNumberOfData: {0}", lNumberOfData)
-        Debug.WriteLine(sa)
+        Debug.WriteLine(String.Format("PlotData Called - lNumberOfData: {0}", lNumberOfData))
 
         If gbDrawPlot = False Then
             Exit Sub
