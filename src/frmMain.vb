@@ -165,7 +165,7 @@ Friend Class frmMain
         Debug.WriteLine("Enter ReadData")
         iNumPoints = 1000
         SyncLock gPlotLock
-            meIOStreamRead(giDeviceNumber, giSubdeviceNumber, &H100002, iData(0), iNumPoints, 0)
+            meIOStreamRead(giDeviceNumber, giSubdeviceNumber, &H100002, iData(0), iNumPoints, METAFUNCTION_FLAGS_NONE)
             If iNumPoints > 0 Then PlotData(iData, iNumPoints)
         End SyncLock
     End Sub
@@ -208,7 +208,7 @@ Friend Class frmMain
         dAdctime = 0
         iRetVal = meIOStreamTimeToTicks(giDeviceNumber, _
         giSubdeviceNumber, &HA0001, _
-        dAdctime, iStartTicksLow, iStartTicksHigh, 0)
+        dAdctime, iStartTicksLow, iStartTicksHigh, METAFUNCTION_FLAGS_NONE)
         If iRetVal <> ME_ERRNO_SUCCESS Then
             GoTo Done
         End If
@@ -230,7 +230,7 @@ Friend Class frmMain
         dAdctime = 0
         iRetVal = meIOStreamTimeToTicks(giDeviceNumber, _
         giSubdeviceNumber, &HA0003, _
-        dAdctime, iConvStartTicksLow, iConvStartTicksHigh, 0)
+        dAdctime, iConvStartTicksLow, iConvStartTicksHigh, METAFUNCTION_FLAGS_NONE)
         If iRetVal <> ME_ERRNO_SUCCESS Then
             GoTo Done
         End If
@@ -251,25 +251,25 @@ Friend Class frmMain
         configList(0).iChannel = 0
         configList(0).iStreamConfig = iMinMaxConfig
         configList(0).iRef = &H50001
-        configList(0).iFlags = 0
+        configList(0).iFlags = METAFUNCTION_FLAGS_NONE
 
         configList(1).iChannel = 1
         configList(1).iStreamConfig = iMinMaxConfig
         ' INTERMAX has 1 Mohm input impedance at gain 1
         configList(1).iRef = &H50001
-        configList(1).iFlags = 0
+        configList(1).iFlags = METAFUNCTION_FLAGS_NONE
 
         configList(2).iChannel = 2
         configList(2).iStreamConfig = iMinMaxConfig
         ' INTERMAX has 1 Mohm input impedance at gain 1
         configList(2).iRef = &H50001
-        configList(2).iFlags = 0
+        configList(2).iFlags = METAFUNCTION_FLAGS_NONE
 
         configList(3).iChannel = 3
         configList(3).iStreamConfig = iMinMaxConfig
         ' INTERMAX has 1 Mohm input impedance at gain 1
         configList(3).iRef = &H50001
-        configList(3).iFlags = 0
+        configList(3).iFlags = METAFUNCTION_FLAGS_NONE
 
         ' setup AIN
         Dim trigger As New meIOStreamTrigger
@@ -287,7 +287,7 @@ Friend Class frmMain
 
         trigger.iConvStartTicksLow = iConvStartTicksLow
         trigger.iConvStartTicksHigh = iConvStartTicksHigh
-        trigger.iFlags = 0
+        trigger.iFlags = METAFUNCTION_FLAGS_NONE
 
 
         iRetVal = meIOStreamConfig(giDeviceNumber, _

@@ -80,7 +80,7 @@ Public Class frmMainTests
         Assert.False(form.cmdStart.Enabled)
         Assert.True(form.cmdStop.Enabled)
         Pump(200)
-        Assert.Equal(ME_ERRNO_SUCCESS, meIOStreamRead(0, 0, &H100002, iData(0), iCount, 0))
+        Assert.Equal(ME_ERRNO_SUCCESS, meIOStreamRead(0, 0, &H100002, iData(0), iCount, METAFUNCTION_FLAGS_NONE))
         form.cmdStop.PerformClick()
         form.cmdExit.PerformClick()
     End Sub
