@@ -403,8 +403,7 @@ Done:
         For iDeviceNumber = 0 To iNumDevices - 1
             iRetVal = meQueryInfoDevice(iDeviceNumber, iRes, iNumEntries, iNumInChans, iNumOutChans, _
                            lPlotMidY, lScreenW, lScreenH, iDevType)
-            If iDevType <> &H1B0001 Then
-            Else
+            If iDevType = &H1B0001 Then
                 iRetVal = meQuerySubdeviceByType(iDeviceNumber, _
                         0, &H180002, _
                         &H190002, giSubdeviceNumber)
