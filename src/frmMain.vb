@@ -441,7 +441,7 @@ Done:
 
         ' 20 pixels are held back for the top and bottom margins. With a height of 329, the factor
         ' is 310 / 65536 ≈ 0.00473, so a raw value of 32768 plots at y ≈ 157 + 10.
-        gdYPixelFactor = (PlotArea.ClientRectangle.Height + 1 - 20) / 65536
+        gdYPixelFactor = (PlotArea.ClientRectangle.Height + 1 - 20) / giDigitalMax
 
         giLastXPixel = -1
         giLastYPixel(0) = -1
